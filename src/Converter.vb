@@ -21,6 +21,17 @@ Public Class Converter
     Dim placeHolderArray(1000) As String
     Dim placeHolderString(1000) As String
     Dim prevHTMLFileName As String = ""
+    Dim userWordFileName As String
+    Dim userMathMLFileDirectory As String
+
+    ''' <summary>
+    ''' Takes the Word file and the output folder from the window and converts.
+    ''' </summary>
+    Private Sub ConvertButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ConvertButton.Click
+        userWordFileName = WordFileTextBox.Text
+        userMathMLFileDirectory = OutputFolderTextBox.Text
+        convert()
+    End Sub
 
     ''' <summary>
     ''' Marks each equation, converts it with omml2mml.xsl, saves the document as HTML through Word,
