@@ -327,7 +327,7 @@ Public Class Converter
     ''' </summary>
     Private Function CreateXHTML(ByVal sInput As String) As String
         'Create Tidy doc
-        Dim tdoc As Integer = tidyCreate()
+        Dim tdoc As IntPtr = tidyCreate()
         Dim tbuf As TidyBuffer
 
 
