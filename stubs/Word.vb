@@ -35,10 +35,11 @@ Namespace Global.Microsoft.Office.Interop.Word
             Using zip As New IO.Compression.ZipArchive(IO.File.OpenRead(FileName))
                 For Each entry In zip.Entries.Where(Function(z) z.Name <> "" AndAlso z.FullName <> "[Content_Types].xml")
                     Dim part As New XElement(pkg + "part", New XAttribute(pkg + "name", "/" & entry.FullName))
-                    Using stream = entry.Open(), bytes As New IO.MemoryStream()
+                    Using stream = entry.Open()
                         If entry.Name.EndsWith(".xml") OrElse entry.Name.EndsWith(".rels") Then
                             part.Add(New XElement(pkg + "xmlData", XElement.Load(stream)))
                         Else
+                            Dim bytes As New IO.MemoryStream()
                             stream.CopyTo(bytes)
                             part.Add(New XElement(pkg + "binaryData", Convert.ToBase64String(bytes.ToArray())))
                         End If
