@@ -43,7 +43,7 @@ Public Class Converter
         Dim fileName As String
         fileName = System.IO.Path.GetFileName(userWordFileName)
 
-        Dim docX As New Microsoft.Office.Interop.Word.Document()
+        Dim docX As Microsoft.Office.Interop.Word.Document
         Dim app As New Word.Application()
         Dim wordXML As String
 
@@ -51,16 +51,16 @@ Public Class Converter
         Dim Math As XNamespace = "http://schemas.openxmlformats.org/officeDocument/2006/math"
         Dim Wordml As XNamespace = "http://schemas.openxmlformats.org/wordprocessingml/2006/main"
 
-        docX = app.Documents.Open(userWordFileName)
-
-        wordXML = docX.WordOpenXML
-
-
-        ' The counters are fields, so they are reset on each run to restart the markers at AAA.
-        numElements = 0
-        numEquations = 0
-
         Try
+
+            docX = app.Documents.Open(userWordFileName)
+
+            wordXML = docX.WordOpenXML
+
+
+            ' The counters are fields, so they are reset on each run to restart the markers at AAA.
+            numElements = 0
+            numEquations = 0
 
             Dim oXDoc As XDocument = XDocument.Parse(wordXML)
 
@@ -316,6 +316,8 @@ Public Class Converter
             MsgBox(outputFileName & " was created successfully")
 
         Catch ex As Exception
+            ' Word is quit here too, unless it was quit before the exception.
+            If app IsNot Nothing Then app.Quit()
             MsgBox(ex.Message())
         End Try
 

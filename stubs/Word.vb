@@ -1,6 +1,7 @@
 ' Stand-in for Microsoft Word, which convert() drives through Microsoft.Office.Interop.Word. It holds
 ' only what convert() calls: it opens a .docx or a flat XML package, gives the package as flat XML,
-' and saves the text of the document's paragraphs as HTML. It lays out and formats nothing.
+' saves the text of the document's paragraphs as HTML, and counts the Word instances that are running.
+' It lays out and formats nothing.
 Namespace Global.Microsoft.Office.Interop.Word
 
     Public Enum WdSaveFormat
@@ -13,9 +14,20 @@ Namespace Global.Microsoft.Office.Interop.Word
     End Enum
 
     Public Class Application
+        ''' <summary>
+        ''' How many Word instances are running: each Application starts one until its Quit, and so does
+        ''' each Document made with New, as Word starts an instance with an empty document for it.
+        ''' </summary>
+        Public Shared Running As Integer
+
         Public ReadOnly Property Documents As New Documents()
 
+        Public Sub New()
+            Running += 1
+        End Sub
+
         Public Sub Quit()
+            Running -= 1
         End Sub
     End Class
 
@@ -26,10 +38,8 @@ Namespace Global.Microsoft.Office.Interop.Word
         ''' Opens a flat XML package (.xml) as it is, or a .docx with each of its parts in a pkg:part.
         ''' </summary>
         Public Function Open(FileName As Object) As Document
-            Dim doc As New Document()
             If IO.Path.GetExtension(FileName).ToLower() = ".xml" Then
-                doc.Package = XDocument.Load(FileName)
-                Return doc
+                Return New Document(XDocument.Load(FileName))
             End If
             Dim package As New XElement(pkg + "package", New XAttribute(XNamespace.Xmlns + "pkg", pkg))
             Using zip As New IO.Compression.ZipArchive(IO.File.OpenRead(FileName))
@@ -47,13 +57,20 @@ Namespace Global.Microsoft.Office.Interop.Word
                     package.Add(part)
                 Next
             End Using
-            doc.Package = New XDocument(package)
-            Return doc
+            Return New Document(New XDocument(package))
         End Function
     End Class
 
     Public Class Document
         Friend Package As XDocument
+
+        Public Sub New()
+            Application.Running += 1
+        End Sub
+
+        Friend Sub New(package As XDocument)
+            Me.Package = package
+        End Sub
 
         Public ReadOnly Property WordOpenXML As String
             Get

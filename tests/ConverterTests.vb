@@ -24,9 +24,10 @@ Public Class ConverterTests
 
     ''' <summary>
     ''' Shows a Converter, fills its fields, clicks Convert and closes each message box that it shows.
-    ''' Returns how many message boxes were shown.
+    ''' Returns how many message boxes were shown, and checks that no Word is left running.
     ''' </summary>
     Private Function ConvertFromWindow(wordFile As String, outputFolder As String) As Integer
+        Dim wordsRunning = Microsoft.Office.Interop.Word.Application.Running
         Dim boxes As New HashSet(Of Form)
         Using window As New Converter(), timer As New Timer() With {.Interval = 100}
             AddHandler timer.Tick, Sub()
@@ -41,6 +42,7 @@ Public Class ConverterTests
             timer.Start()
             CType(window.Controls("ConvertButton"), Button).PerformClick()
         End Using
+        Assert.Equal(wordsRunning, Microsoft.Office.Interop.Word.Application.Running)
         Return boxes.Count
     End Function
 
@@ -78,11 +80,12 @@ Public Class ConverterTests
     End Sub
 
     <Fact>
-    Public Sub ReportsAnOutputFolderThatIsAFile()
+    Public Sub ReportsAMissingWordFileOrAnOutputFolderThatIsAFile()
         Dim wordFile = WriteDocx("<w:p><m:oMathPara><m:oMath><m:r><m:t>x</m:t></m:r></m:oMath></m:oMathPara></w:p>")
         Dim taken = Path.Combine(folder, "taken")
         File.WriteAllText(taken, "")
 
+        Assert.Equal(1, ConvertFromWindow(Path.Combine(folder, "missing.docx"), Path.Combine(folder, "out")))
         Assert.Equal(1, ConvertFromWindow(wordFile, taken))
 
         Assert.Equal({taken, wordFile}.OrderBy(Function(f) f), Directory.GetFileSystemEntries(folder).OrderBy(Function(f) f))
