@@ -340,7 +340,7 @@ Public Class Converter
         'Ask for XHTML output
         idx = tidyOptSetBool(tdoc, TidyOption.TidyXhtmlOut, 1)
 
-        Dim errorText As String
+        Dim errorText As String = ""
 
         'Parse and clean the output
         If tidyParseString(tdoc, sInput) <> 0 Then 'Process the input string
@@ -368,6 +368,8 @@ Public Class Converter
         tidyBufFree(tbufout)
         tidyBufFree(tbuf)
         tidyRelease(tdoc)
+        ' Tidy writes nothing when the HTML has errors; they are then reported instead.
+        If res = "" Then Throw New Exception(errorText)
         Return res
     End Function
 
