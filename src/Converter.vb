@@ -211,6 +211,7 @@ Public Class Converter
 
             Dim sr As StreamReader = New StreamReader(oObject2.ToString())
             Dim fileHTML As String = sr.ReadToEnd()
+            sr.Close()
 
             ' Clean and Tidy the HTML from Word
 
