@@ -193,7 +193,6 @@ Public Class Converter
 
 
             Dim oObject2 As Object = Split(tempWordFileName, ".xml")(0) & ".htm"
-            Dim oFormat As Object = Word.WdSaveFormat.wdFormatHTML
             Dim tempXMLDoc As Microsoft.Office.Interop.Word.Document
             tempXMLDoc = app.Documents.Open(oObject)
 
@@ -220,8 +219,6 @@ Public Class Converter
             Dim htmString As String
             htmString = tidyHTMLtxt
 
-            Dim eqnIndex As Integer = 1
-
             Dim tempOMDoc As XDocument = XDocument.Parse(mathmlContents.OuterXml)
 
             Dim query3 = From ph As XElement In tempOMDoc.Descendants(MathML + "mi")
@@ -229,22 +226,9 @@ Public Class Converter
                          Select ph
 
 
-            Dim tempNode As XElement = Nothing
             index = 0
-            Dim note As XElement = Nothing
-            Dim x As XElement = Nothing
 
             For Each ph As XElement In query3
-
-                Dim tempMATH As XElement
-                tempMATH = New XElement(MathML + "math",
-                               New XElement(MathML + "mrow",
-                                   New XElement(MathML + "mi", "x"),
-                                   New XElement(MathML + "mo", "+"),
-                                   New XElement(MathML + "mrow",
-                                       New XElement(MathML + "mi", "a"),
-                                       New XElement(MathML + "mo", "/"),
-                                       New XElement(MathML + "mi", "b"))))
 
                 Dim singlePLACEHOLDER As XElement
 

@@ -5,7 +5,6 @@
 Namespace Global.Microsoft.Office.Interop.Word
 
     Public Enum WdSaveFormat
-        wdFormatHTML = 8
         wdFormatFilteredHTML = 10
     End Enum
 
