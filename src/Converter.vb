@@ -183,11 +183,8 @@ Public Class Converter
                 item.Remove()
             Next
 
-            Dim tempWordDoc As XDocument
-            tempWordDoc = oXDoc
-
             Dim tempWordFileName As String = userMathMLFileDirectory & "/tempMath/" & "temp_" & Now.DayOfYear.ToString & "_" & Now.Hour.ToString & "_" & Now.Minute.ToString & "_" & Now.Second.ToString & ".xml"
-            tempWordDoc.Save(tempWordFileName)
+            oXDoc.Save(tempWordFileName)
 
             Dim oObject As Object = tempWordFileName
 
