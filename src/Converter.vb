@@ -186,14 +186,11 @@ Public Class Converter
             Dim tempWordFileName As String = userMathMLFileDirectory & "/tempMath/" & "temp_" & Now.DayOfYear.ToString & "_" & Now.Hour.ToString & "_" & Now.Minute.ToString & "_" & Now.Second.ToString & ".xml"
             oXDoc.Save(tempWordFileName)
 
-            Dim oObject As Object = tempWordFileName
-
-
-            Dim oObject2 As Object = Split(tempWordFileName, ".xml")(0) & ".htm"
+            Dim htmlFileName As String = Split(tempWordFileName, ".xml")(0) & ".htm"
             Dim tempXMLDoc As Microsoft.Office.Interop.Word.Document
-            tempXMLDoc = app.Documents.Open(oObject)
+            tempXMLDoc = app.Documents.Open(tempWordFileName)
 
-            tempXMLDoc.SaveAs(oObject2, Word.WdSaveFormat.wdFormatFilteredHTML)
+            tempXMLDoc.SaveAs(htmlFileName, Word.WdSaveFormat.wdFormatFilteredHTML)
 
             tempXMLDoc.Close(Word.WdSaveOptions.wdSaveChanges)
             tempXMLDoc = Nothing
@@ -205,7 +202,7 @@ Public Class Converter
 
             ' Put the MathML of each equation in place of its placeholder in the HTML
 
-            Dim sr As StreamReader = New StreamReader(oObject2.ToString())
+            Dim sr As StreamReader = New StreamReader(htmlFileName)
             Dim fileHTML As String = sr.ReadToEnd()
             sr.Close()
 
@@ -287,9 +284,6 @@ Public Class Converter
             xmlfile.Flush()
             xmlfile.Close()
             xmlfile = Nothing
-
-            oObject = Nothing
-            oObject2 = Nothing
 
             If Not (System.IO.File.Exists(userMathMLFileDirectory + "/pmathml.xsl")) Then
                 System.IO.File.Copy((exePath & "/pmathml.xsl"), userMathMLFileDirectory + "/pmathml.xsl")
